@@ -111,6 +111,8 @@ ErrLabel:
 
 ErrLabel:
 
+    If Not oFile Is Nothing Then oFile.Close()
+
     m_sLastError = "Error (clsMUGPDACogent.LoadTemplateFromFile): " & CStr(Err.Number) & " - " & Err.Description
 
   End Function
@@ -142,6 +144,8 @@ ErrLabel:
     Exit Function
 
 ErrLabel:
+
+    If Not oFile Is Nothing Then oFile.Close()
 
     m_sLastError = "Error (clsMUGPDACogent.WriteTemplateToFile): " & CStr(Err.Number) & " - " & Err.Description
 
